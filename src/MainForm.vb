@@ -114,9 +114,10 @@ Public Class MainForm
         Dim address As Uri = Nothing
         ' URIs that don't parse as absolute are not cancelled here.
         If Uri.TryCreate(e.Uri, UriKind.Absolute, address) Then
-            ' Non-https targets are dropped, not sent to the system browser.
+            ' Non-https targets go to the system browser too; OpenExternal lets only http reach it.
             If address.Scheme <> Uri.UriSchemeHttps Then
                 e.Cancel = True
+                OpenExternal(e.Uri)
             ElseIf Not IsJaltaRiaHost(address.Host) Then
                 e.Cancel = True
                 OpenExternal(e.Uri)
