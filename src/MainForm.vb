@@ -13,6 +13,7 @@ Public Class MainForm
     Private ReadOnly StatusText As New Label()
     Private ReadOnly FontCollection As New Drawing.Text.PrivateFontCollection()
     Private AppFont As Drawing.Font
+    Private OfflinePageShown As Boolean
 
     Public Sub New()
         ' Must run first, because Font and every toolbar font below read AppFont.
@@ -110,7 +111,10 @@ Public Class MainForm
     End Function
 
     Private Sub OnNavigationStarting(sender As Object, e As CoreWebView2NavigationStartingEventArgs)
-        StatusText.Text = "กำลังโหลด..."
+        ' NavigateToString loads the offline page as a data: address; it is not cancelled and keeps
+        ' the offline status.
+        OfflinePageShown = e.Uri.StartsWith("data:")
+        If OfflinePageShown Then Return
         Dim address As Uri = Nothing
         ' URIs that don't parse as absolute are not cancelled here.
         If Uri.TryCreate(e.Uri, UriKind.Absolute, address) Then
@@ -123,12 +127,15 @@ Public Class MainForm
                 OpenExternal(e.Uri)
             End If
         End If
+        ' A cancelled navigation leaves the current page and its status in place.
+        If Not e.Cancel Then StatusText.Text = "กำลังโหลด..."
     End Sub
 
     Private Sub OnNavigationCompleted(sender As Object, e As CoreWebView2NavigationCompletedEventArgs)
+        If OfflinePageShown Then Return
         If e.IsSuccess Then
             StatusText.Text = "เชื่อมต่อแล้ว"
-        Else
+        ElseIf e.WebErrorStatus <> CoreWebView2WebErrorStatus.OperationCanceled Then
             StatusText.Text = "ไม่สามารถเชื่อมต่ออินเทอร์เน็ต"
             ShowOfflineMessage()
         End If

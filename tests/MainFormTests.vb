@@ -91,9 +91,13 @@ Public Class MainFormTests
         ShowAndLoad()
         Dim opened = SystemBrowserFor(url)
         Dim starting As CoreWebView2NavigationStartingEventArgs = Nothing
+        Dim completed = False
         AddHandler Browser.CoreWebView2.NavigationStarting, Sub(sender, e) starting = e
+        AddHandler Browser.CoreWebView2.NavigationCompleted, Sub() completed = True
         Browser.CoreWebView2.Navigate(url)
         Assert.Equal(cancelled, starting.Cancel)
+        WaitFor(Function() completed)
+        Assert.Equal("เชื่อมต่อแล้ว", Status.Text)
         If Not cancelled Then WaitFor(Function() LastRequest = url)
         If toSystemBrowser Then WaitFor(Function() IO.File.Exists(opened))
     End Sub
@@ -103,8 +107,8 @@ Public Class MainFormTests
         ShowAndLoad()
         IO.File.Delete(PageFile)
         Browser.CoreWebView2.Navigate("https://jaltaria.com/shop")
-        WaitFor(Function() Status.Text = "ไม่สามารถเชื่อมต่ออินเทอร์เน็ต")
-        Assert.Contains("ยังเชื่อมต่อเว็บไซต์ไม่ได้", Browser.Text)
+        WaitFor(Function() Browser.Text.Contains("ยังเชื่อมต่อเว็บไซต์ไม่ได้"))
+        Assert.Equal("ไม่สามารถเชื่อมต่ออินเทอร์เน็ต", Status.Text)
     End Sub
 
     <Fact>
