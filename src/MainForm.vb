@@ -69,7 +69,7 @@ Public Class MainForm
         AddHandler homeButton.Click, Sub() Browser.CoreWebView2?.Navigate(HomeUrl)
 
         Dim reloadButton = CreateToolbarButton("โหลดใหม่", 276)
-        AddHandler reloadButton.Click, Sub() Browser.Reload()
+        AddHandler reloadButton.Click, Sub() Browser.CoreWebView2?.Reload()
 
         StatusText.AutoSize = False
         StatusText.TextAlign = ContentAlignment.MiddleRight

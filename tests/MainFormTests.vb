@@ -79,6 +79,7 @@ Public Class MainFormTests
         End Using
         Assert.Equal("JaltaRia", helpTitle)
         Assert.Equal("เปิดโปรแกรมไม่สำเร็จ", Status.Text)
+        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "โหลดใหม่").PerformClick()
     End Sub
 
     <Theory>
