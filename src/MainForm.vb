@@ -69,7 +69,8 @@ Public Class MainForm
         AddHandler homeButton.Click, Sub() Browser.CoreWebView2?.Navigate(HomeUrl)
 
         Dim reloadButton = CreateToolbarButton("โหลดใหม่", 276)
-        AddHandler reloadButton.Click, Sub() Browser.CoreWebView2?.Reload()
+        ' The offline page is held in memory, so reloading it would not try the site again.
+        AddHandler reloadButton.Click, Sub() If OfflinePageShown Then Browser.CoreWebView2.Navigate(HomeUrl) Else Browser.CoreWebView2?.Reload()
 
         StatusText.AutoSize = False
         StatusText.TextAlign = ContentAlignment.MiddleRight

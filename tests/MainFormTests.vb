@@ -110,6 +110,9 @@ Public Class MainFormTests
         Browser.CoreWebView2.Navigate("https://jaltaria.com/shop")
         WaitFor(Function() Browser.Text.Contains("ยังเชื่อมต่อเว็บไซต์ไม่ได้"))
         Assert.Equal("ไม่สามารถเชื่อมต่ออินเทอร์เน็ต", Status.Text)
+        IO.File.WriteAllText(PageFile, "")
+        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "โหลดใหม่").PerformClick()
+        WaitFor(Function() LastRequest = HomeUrl AndAlso Status.Text = "เชื่อมต่อแล้ว")
     End Sub
 
     <Fact>
