@@ -97,7 +97,7 @@ Public Class MainForm
     End Function
 
     Private Function CreateToolbarButton(caption As String, left As Integer) As Button
-        Dim button As New Button With {
+        Return New Button With {
             .Text = caption,
             .FlatStyle = FlatStyle.Flat,
             .BackColor = Drawing.Color.FromArgb(241, 243, 253),
@@ -108,7 +108,6 @@ Public Class MainForm
             .Cursor = Cursors.Hand,
             .TabStop = True
         }
-        Return button
     End Function
 
     Private Sub OnNavigationStarting(sender As Object, e As CoreWebView2NavigationStartingEventArgs)
