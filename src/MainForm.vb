@@ -118,11 +118,9 @@ Public Class MainForm
         Dim address As Uri = Nothing
         ' URIs that don't parse as absolute are not cancelled here.
         If Uri.TryCreate(e.Uri, UriKind.Absolute, address) Then
-            ' Non-https targets go to the system browser too; OpenExternal lets only http reach it.
-            If address.Scheme <> Uri.UriSchemeHttps Then
-                e.Cancel = True
-                OpenExternal(e.Uri)
-            ElseIf Not IsJaltaRiaHost(address.Host) Then
+            ' Non-https targets and other sites go to the system browser; OpenExternal drops non-web
+            ' schemes.
+            If address.Scheme <> Uri.UriSchemeHttps OrElse Not IsJaltaRiaHost(address.Host) Then
                 e.Cancel = True
                 OpenExternal(e.Uri)
             End If
