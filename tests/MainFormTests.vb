@@ -79,7 +79,7 @@ Public Class MainFormTests
         End Using
         Assert.Equal("JaltaRia", helpTitle)
         Assert.Equal("เปิดโปรแกรมไม่สำเร็จ", Status.Text)
-        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "โหลดใหม่").PerformClick()
+        ClickToolbarButton("โหลดใหม่")
     End Sub
 
     <Theory>
@@ -111,7 +111,7 @@ Public Class MainFormTests
         WaitFor(Function() Browser.Text.Contains("ยังเชื่อมต่อเว็บไซต์ไม่ได้"))
         Assert.Equal("ไม่สามารถเชื่อมต่ออินเทอร์เน็ต", Status.Text)
         IO.File.WriteAllText(PageFile, "")
-        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "โหลดใหม่").PerformClick()
+        ClickToolbarButton("โหลดใหม่")
         WaitFor(Function() LastRequest = HomeUrl AndAlso Status.Text = "เชื่อมต่อแล้ว")
     End Sub
 
@@ -140,9 +140,9 @@ Public Class MainFormTests
         Browser.CoreWebView2.Navigate("https://app.jaltaria.com/orders")
         WaitFor(Function() LastRequest = "https://app.jaltaria.com/orders")
         LastRequest = Nothing
-        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "โหลดใหม่").PerformClick()
+        ClickToolbarButton("โหลดใหม่")
         WaitFor(Function() LastRequest = "https://app.jaltaria.com/orders")
-        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = "หน้าแรก").PerformClick()
+        ClickToolbarButton("หน้าแรก")
         WaitFor(Function() LastRequest = HomeUrl)
     End Sub
 
@@ -158,6 +158,10 @@ Public Class MainFormTests
     Private Sub ShowAndLoad()
         Window.Show()
         WaitFor(Function() Status.Text = "เชื่อมต่อแล้ว")
+    End Sub
+
+    Private Sub ClickToolbarButton(caption As String)
+        Toolbar.Controls.OfType(Of Button)().Single(Function(b) b.Text = caption).PerformClick()
     End Sub
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean))
